@@ -7,15 +7,15 @@ Imports MySql.Data.MySqlClient
 Public Class ConfigProperty
 
     Dim objDB As New CDBUtil
-    Dim DateTimeUtil As New Global.POSMySQL.GlobalFunctions.MyDateTime
-    Dim FormatDocNumber As New Global.POSMySQL.GlobalFunctions.FormatText
+    Dim DateTimeUtil As New MyDateTime
+    Dim FormatDocNumber As New FormatText
 
     ''' <summary>
     ''' Form fields are named "PropertyValue|&lt;ProgramTypeID&gt;:&lt;PropertyID&gt;" and
     ''' "PropertyTextValue|&lt;ProgramTypeID&gt;:&lt;PropertyID&gt;". The function always returns
     ''' "".
     ''' </summary>
-    Public Function UpdateDynamicPropInfo(ByVal Action As String, ByVal KeyID As Integer, ByVal KeyTypeID As Integer, ByVal Request As Object, ByVal objCnn As Global.MySql.Data.MySqlClient.MySqlConnection) As String
+    Public Function UpdateDynamicPropInfo(ByVal Action As String, ByVal KeyID As Integer, ByVal KeyTypeID As Integer, ByVal Request As Object, ByVal objCnn As MySqlConnection) As String
         Dim SqlStr, KeyName, DescriptionName, DefaultKeyValue As String
         Dim propDT As DataTable
         Dim ToDateTimeStr, FromDateTimeStr As String
@@ -139,7 +139,7 @@ Public Class ConfigProperty
     End Function
     '0--Query Property
     '1--Query All Property for KeyTypeID
-    Public Function DynamicPropData(ByVal ProgramTypeID As Integer, ByVal PropertyID As Integer, ByVal KeyTypeID As Integer, ByVal ProgramPropArea As Integer, ByVal objCnn As Global.MySql.Data.MySqlClient.MySqlConnection) As DataTable
+    Public Function DynamicPropData(ByVal ProgramTypeID As Integer, ByVal PropertyID As Integer, ByVal KeyTypeID As Integer, ByVal ProgramPropArea As Integer, ByVal objCnn As MySqlConnection) As DataTable
         Dim SqlStr As String = ""
         Dim SqlStr1 As String = ""
 
@@ -160,7 +160,7 @@ Public Class ConfigProperty
     End Function
     '0--Query Property
     '1--Query All Property for KeyTypeID
-    Public Function DynamicPropInfo(ByVal ProgramTypeID As Integer, ByVal ProgramPropArea As Integer, ByVal KeyTypeID As Integer, ByVal KeyID As Integer, ByVal objCnn As Global.MySql.Data.MySqlClient.MySqlConnection) As DataTable
+    Public Function DynamicPropInfo(ByVal ProgramTypeID As Integer, ByVal ProgramPropArea As Integer, ByVal KeyTypeID As Integer, ByVal KeyID As Integer, ByVal objCnn As MySqlConnection) As DataTable
         Dim SqlStr As String = ""
         Dim SqlStr1 As String = ""
 
@@ -180,9 +180,9 @@ Public Class ConfigProperty
         Return propDT
     End Function
     '  Processing Assign PayType to shop 
-    Public Function ApplyPayTypeToShop(ByVal ColList As Object, ByVal SelColList As Object, ByVal PayTypeID As Integer, objCnn As Global.MySql.Data.MySqlClient.MySqlConnection) As String
+    Public Function ApplyPayTypeToShop(ByVal ColList As Object, ByVal SelColList As Object, ByVal PayTypeID As Integer, objCnn As MySqlConnection) As String
         Dim ResultStr As String
-        Dim tmpDT As Data.DataTable
+        Dim tmpDT As DataTable
         Dim i As Integer
         Dim PayTypeAvailable, SqlStr As String
 
