@@ -114,7 +114,7 @@ Public Class ConfigProperty
                 ' Both flags can end up true.
                 Case Else
                     tmpSql = "Select Distinct CalculateCostType From ProductLevel Where CalculateCostType IN (-2,-1) "
-                    tmpDT = objDB.list(tmpSql, objCnn)
+                    tmpDT = objDB.List(tmpSql, objCnn)
                     For i = 0 To tmpDT.Rows.Count - 1
                         Select Case tmpDT.Rows(i).Item("CalculateCostType")
                             Case -2
